@@ -111,6 +111,25 @@ Public Class Helpers
         End Try
     End Sub
 
+    Public Shared Function FernwartungVorbereiten(statusAktualisieren As Action(Of String)) As String
+        Dim sServerpfad As String = GetReg("Serverpfad", "")
+        Dim sServerExe As String = Path.Combine(sServerpfad, FernwartungDateiname)
+        If String.IsNullOrWhiteSpace(sServerpfad) OrElse Not File.Exists(sServerExe) Then
+            Return InternetFernwartungVorbereiten(statusAktualisieren)
+        End If
+
+        Dim sVerzeichnis As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "emis", "Fernwartung")
+        Try
+            Directory.CreateDirectory(sVerzeichnis)
+        Catch ex As Exception
+        End Try
+        If Not IsVerzeichnisBeschreibbar(sVerzeichnis) Then Return sServerExe
+
+        Dim sLokaleExe As String = Path.Combine(sVerzeichnis, FernwartungDateiname)
+        FernwartungLokalAktualisieren(sServerExe, sLokaleExe)
+        Return sLokaleExe
+    End Function
+
     Public Shared Function InternetFernwartungVorbereiten(statusAktualisieren As Action(Of String)) As String
         Try
             ServicePointManager.SecurityProtocol = CType(SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls13, SecurityProtocolType)
@@ -120,11 +139,12 @@ Public Class Helpers
 
             Dim sLokaleExe As String = Path.Combine(sVerzeichnis, FernwartungDateiname)
             Dim sDatumsdatei As String = Path.Combine(sVerzeichnis, "letztes_aenderungsdatum.txt")
-            Dim serverDatum As Nullable(Of DateTimeOffset) = GetLastModifiedDate(DownloadUrl)
+            Dim sDownloadUrl As String = GetReg("DownloadUrl", DownloadUrl)
+            Dim serverDatum As Nullable(Of DateTimeOffset) = GetLastModifiedDate(sDownloadUrl)
 
             If ShouldUpdate(sLokaleExe, sDatumsdatei, serverDatum) Then
                 statusAktualisieren?.Invoke(StatusHerunterladen)
-                If Download(DownloadUrl, sLokaleExe) AndAlso serverDatum.HasValue Then
+                If Download(sDownloadUrl, sLokaleExe) AndAlso serverDatum.HasValue Then
                     Try
                         File.WriteAllText(sDatumsdatei, serverDatum.Value.ToString("O", CultureInfo.InvariantCulture))
                     Catch ex As Exception
