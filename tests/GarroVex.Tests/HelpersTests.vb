@@ -156,4 +156,24 @@ Public Class HelpersTests
             File.Delete(Datumsdatei)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub StarteFernwartung_StartetDieKopieImTempOrdner()
+        Dim sLog As String = Path.Combine(Path.GetTempPath(), "garrovex-qs.log")
+        File.Delete(sLog)
+        Try
+            Assert.True(Helpers.StarteFernwartung(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, Helpers.FernwartungDateiname)))
+            Dim dBis As DateTime = DateTime.Now.AddSeconds(10)
+            While Not File.Exists(sLog) AndAlso DateTime.Now < dBis
+                Thread.Sleep(100)
+            End While
+            Assert.True(File.Exists(sLog))
+
+            Assert.False(Helpers.StarteFernwartung(""))
+            Assert.False(Helpers.StarteFernwartung(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".exe")))
+        Finally
+            File.Delete(sLog)
+            File.Delete(Path.Combine(Path.GetTempPath(), Helpers.FernwartungDateiname))
+        End Try
+    End Sub
 End Class
