@@ -132,7 +132,7 @@ Public Class Helpers
 
     Public Shared Function InternetFernwartungVorbereiten(statusAktualisieren As Action(Of String)) As String
         Try
-            ServicePointManager.SecurityProtocol = CType(SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls13, SecurityProtocolType)
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls13
 
             Dim sVerzeichnis As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "emis", "Fernwartung")
             Directory.CreateDirectory(sVerzeichnis)
