@@ -47,9 +47,9 @@ Public Class Helpers
         GetReg = sWert
     End Function
 
-    Public Shared Sub WriteReg(sValue As String, sWert As String)
+    Public Shared Sub WriteReg(Key As String, sWert As String)
         On Error Resume Next
-        SaveSetting("Lantelix EDV - Dienstleistungen", "EMIS", sValue, sWert)
+        SaveSetting("Lantelix EDV - Dienstleistungen", "EMIS", Key, sWert)
     End Sub
 
     Public Shared Function IsCurrentUserInAdminGroup() As Boolean
